@@ -56,9 +56,9 @@ Partial Public Class PageAccount
     Private Sub PageAccount_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         RunInNewThread(
         Sub()
-            Threading.Thread.Sleep(600)
+            System.Threading.Thread.Sleep(600)
             RunInUi(Sub() PanBack.ScrollToHome(), False)
-        End Sub, "AccountPageScroll", Threading.ThreadPriority.Normal)
+        End Sub, "AccountPageScroll", System.Threading.ThreadPriority.Normal)
         If IsLoaded Then Exit Sub
         IsLoaded = True
         RefreshAccounts()
@@ -159,7 +159,7 @@ Partial Public Class PageAccount
                     ' 头像拿不到就算了
                 End Try
             Next
-        End Sub, "AccountAvatars", Threading.ThreadPriority.Normal)
+        End Sub, "AccountAvatars", System.Threading.ThreadPriority.Normal)
     End Sub
 
     Private Sub BtnRefresh_Click(sender As Object, e As MouseButtonEventArgs) Handles BtnRefresh.Click
@@ -417,7 +417,7 @@ Partial Public Class PageAccount
                 Logger.Warn(ex, $"获取 {Name_} 的皮肤预览失败", LogBehavior.ToastIfDebug)
                 RunInUi(Sub() LabPreview.Text = Name_ & "（预览获取失败）", False)
             End Try
-        End Sub, "SkinPreview", Threading.ThreadPriority.Normal)
+        End Sub, "SkinPreview", System.Threading.ThreadPriority.Normal)
     End Sub
 
     ''' <summary>
@@ -524,7 +524,7 @@ Partial Public Class PageAccount
                 Logger.Warn(ex, "下载皮肤失败", LogBehavior.ToastIfDebug)
                 RunInUi(Sub() Hint("下载失败：" & ex.Message, HintType.Red, True), False)
             End Try
-        End Sub, "SkinDownload", Threading.ThreadPriority.Normal)
+        End Sub, "SkinDownload", System.Threading.ThreadPriority.Normal)
     End Sub
 
 #End Region

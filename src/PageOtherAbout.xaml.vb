@@ -15,7 +15,9 @@ Public Class PageOtherAbout
         ' The flag keeps the setup after it from repeating when the page is shown again.
         If IsLoaded Then Exit Sub
         IsLoaded = True
-        ItemAboutPcl.Info = ItemAboutPcl.Info.Replace("%VERSION%", "正式版 3.0.0.0").Replace("%VERSIONCODE%", CStr(3000)).Replace("%BRANCH%", CStr(50))
+        For Each Item In PanMain.Children.OfType(Of MyListItem)()
+            Item.Info = Item.Info.Replace("%VERSION%", "正式版 3.0.0.0").Replace("%VERSIONCODE%", CStr(3000)).Replace("%BRANCH%", CStr(50))
+        Next
     End Sub
 
     '关于页入口
