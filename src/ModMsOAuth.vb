@@ -192,9 +192,9 @@ Public Module ModMsOAuth
                     ' string, only a message-box result of 1 continues to the save; any other
                     ' result returns without saving.
                     If Not Guid.TryParse(Id, ParsedGuid) AndAlso MyMsgBox("这个 ID 看起来不是标准 GUID（形如 00000000-0000-0000-0000-000000000000）。" & vbCrLf & "仍然保存吗？", "格式提示", "仍然保存", "取消", "", True, True, False, Nothing, Nothing, Nothing) <> 1 Then Return
-                    ' SaveClientId catches its own errors, so the success hint and the close below
-                    ' still run even if the write failed.
-                    SaveClientId(Id)
+                    ' SaveClientId catches and shows its own errors; on a failed write the window
+                    ' stays open and no success hint is shown.
+                    If Not SaveClientId(Id) Then Return
                     Hint("已保存 Client ID，现在可以回到登录页重试", HintType.Green, True)
                     Window.Close()
                 End Sub
@@ -224,7 +224,7 @@ Public Module ModMsOAuth
         Return Paths.Base & "PCL\MsClientId.txt"
     End Function
 
-    Public Sub SaveClientId(Id As String)
+    Public Function SaveClientId(Id As String) As Boolean
         Try
             Dim Path0 = ClientIdPath()
             ' The PCL folder is created first so that WriteAllText does not fail when the folder
@@ -237,10 +237,12 @@ Public Module ModMsOAuth
             ' to the catch.
             ModSecret.MsOAuthResetClientId()
             Logger.Info($"已保存微软登录 Client ID（{Id.Trim()}）")
+            Return True
         Catch ex As Exception
             Logger.Error(ex, "保存微软登录 Client ID 失败", LogBehavior.Toast)
+            Return False
         End Try
-    End Sub
+    End Function
 
     Private ReadOnly Property LastAuthorityFile As String
         Get

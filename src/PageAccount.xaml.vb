@@ -147,7 +147,10 @@ Partial Public Class PageAccount
         Sub()
             For Each Item In Items
                 Try
-                    Dim Bytes() As Byte = New WebClient().DownloadData($"https://mc-heads.net/avatar/{Uri.EscapeDataString(Item.Name)}/32")
+                    Dim Bytes() As Byte
+                    Using Client As New WebClient()
+                        Bytes = Client.DownloadData($"https://mc-heads.net/avatar/{Uri.EscapeDataString(Item.Name)}/32")
+                    End Using
                     Dim Img As New BitmapImage()
                     Img.BeginInit()
                     Img.CacheOption = BitmapCacheOption.OnLoad
@@ -171,9 +174,9 @@ Partial Public Class PageAccount
 
     ''' <summary>
     ''' An online switch sets LoginType to 5 and CacheMsV2Name to the chosen name. An offline switch
-    ''' sets LoginType to 0 and moves the name to the front, for example "Ann¨Bob¨Cid" to
-    ''' "Cid¨Ann¨Bob". CacheMsV2Name is left untouched for offline switches, and RefreshAccounts and
-    ''' RefreshPreview both give it priority over the offline list.
+    ''' sets LoginType to 0, clears CacheMsV2Name and moves the name to the front, for example
+    ''' "Ann¨Bob¨Cid" to "Cid¨Ann¨Bob". RefreshAccounts and RefreshPreview both give CacheMsV2Name
+    ''' priority over the offline list, so it must be empty for the offline name to be current.
     ''' </summary>
     Private Sub BtnSwitch_Click(sender As Object, e As MouseButtonEventArgs) Handles BtnSwitch.Click
         Dim Item = TryCast(ListAccounts.SelectedItem, AccItem)
@@ -187,6 +190,7 @@ Partial Public Class PageAccount
                 Settings.Set("CacheMsV2Name", Item.Name)
             Else
                 Settings.Set("LoginType", 0)
+                Settings.Set("CacheMsV2Name", "")
                 Dim Rest = LegacyNames()
                 Rest.RemoveAll(Function(x) x = Item.Name)
                 Rest.Insert(0, Item.Name)
@@ -405,7 +409,10 @@ Partial Public Class PageAccount
         RunInNewThread(
         Sub()
             Try
-                Dim Bytes() As Byte = New WebClient().DownloadData($"https://mc-heads.net/body/{Uri.EscapeDataString(Name_)}/180")
+                Dim Bytes() As Byte
+                Using Client As New WebClient()
+                    Bytes = Client.DownloadData($"https://mc-heads.net/body/{Uri.EscapeDataString(Name_)}/180")
+                End Using
                 Dim Img As New BitmapImage()
                 Img.BeginInit()
                 Img.CacheOption = BitmapCacheOption.OnLoad
@@ -433,10 +440,10 @@ Partial Public Class PageAccount
     End Sub
 
     ''' <summary>
-    ''' The selected file overwrites CustomSkinPath. A skin counts as slim when |2 × height − width|
-    ''' ≤ 2. For example, 64×32 gives |64 − 64| = 0, which is slim, while 64×64 gives |128 − 64| =
-    ''' 64, which is classic. If decoding fails, IsSlim stays False. Both settings are written only
-    ''' after the copy succeeds.
+    ''' The selected file overwrites CustomSkinPath. A 64×32 legacy skin is always classic. A square
+    ''' skin counts as slim when its pixel at (54, 20) of 64×64, which only the classic arm uses, is
+    ''' transparent. If decoding fails, IsSlim stays False. Both settings are written only after the
+    ''' copy succeeds.
     ''' </summary>
     Private Sub BtnApplySkin_Click(sender As Object, e As MouseButtonEventArgs) Handles BtnApplySkin.Click
         If SelectedSkin Is Nothing OrElse Not IO.File.Exists(SelectedSkin) Then
@@ -448,7 +455,12 @@ Partial Public Class PageAccount
             Dim IsSlim As Boolean = False
             Try
                 Dim Img = LoadBitmap(SelectedSkin)
-                IsSlim = Math.Abs(Img.PixelHeight * 2 - Img.PixelWidth) <= 2
+                If Img.PixelWidth = Img.PixelHeight Then
+                    Dim Pixel(3) As Byte
+                    Dim Bgra As New FormatConvertedBitmap(Img, Media.PixelFormats.Bgra32, Nothing, 0)
+                    Bgra.CopyPixels(New Int32Rect(Img.PixelWidth * 54 \ 64, Img.PixelHeight * 20 \ 64, 1, 1), Pixel, 4, 0)
+                    IsSlim = Pixel(3) = 0
+                End If
             Catch
             End Try
             Settings.Set("LaunchSkinType", 4)
