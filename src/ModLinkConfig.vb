@@ -43,24 +43,22 @@ Public Module ModLinkConfig
         Dim Link As New JObject From {
             {"DiscoverPeerId", DefaultPeerId},
             {"DiscoverPeer", DefaultPeer},
-            {"Peers", New JArray() From {CType(DefaultPeer, JToken)}},
+            {"Peers", New JArray() From {DefaultPeer}},
             {"MandatoryPeers", New JArray()},
             {"PeersBlackList", New JArray()},
             {"RandomPeer", 0},
             {"EasyTierVersion", BuiltInEasyTierVersion},
             {"Argument", ""},
             {"Downloads", New JArray() From {
-                CType("https://ghfast.top/https://github.com/EasyTier/EasyTier/releases/download/v2.6.4/easytier-windows-{arch}-v2.6.4.zip", JToken),
-                CType("https://gh-proxy.com/https://github.com/EasyTier/EasyTier/releases/download/v2.6.4/easytier-windows-{arch}-v2.6.4.zip", JToken),
-                CType("https://github.com/EasyTier/EasyTier/releases/download/v2.6.4/easytier-windows-{arch}-v2.6.4.zip", JToken)
+                "https://ghfast.top/https://github.com/EasyTier/EasyTier/releases/download/v2.6.4/easytier-windows-{arch}-v2.6.4.zip",
+                "https://gh-proxy.com/https://github.com/EasyTier/EasyTier/releases/download/v2.6.4/easytier-windows-{arch}-v2.6.4.zip",
+                "https://github.com/EasyTier/EasyTier/releases/download/v2.6.4/easytier-windows-{arch}-v2.6.4.zip"
             }}
         }
 
-        Dim Root As New JObject From {
+        Return New JObject From {
             {"Link", Link}
         }
-
-        Return Root
     End Function
 
 End Module
