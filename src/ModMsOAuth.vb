@@ -45,9 +45,9 @@ Public Module ModMsOAuth
             If Not String.IsNullOrWhiteSpace(Env) Then Return Env.Trim()
             ' The path is built by plain concatenation, so Paths.Base must already end with a
             ' separator for the file to land inside the PCL folder.
-            Dim File = Paths.Base & "PCL\MsAuthority.txt"
-            If IO.File.Exists(File) Then
-                Dim s = IO.File.ReadAllText(File).Trim()
+            Dim AuthorityFile = Paths.Base & "PCL\MsAuthority.txt"
+            If File.Exists(AuthorityFile) Then
+                Dim s = File.ReadAllText(AuthorityFile).Trim()
                 ' A file that exists but holds only whitespace also drops through to the built-in
                 ' tenant.
                 If s.Length > 0 Then Return s
@@ -124,11 +124,7 @@ Public Module ModMsOAuth
         RunInUi(
         Sub()
             Try
-                ' Window and Box are declared before they are assigned so that the button handlers
-                ' below can capture them in their closures.
-                Dim Window As Window = Nothing
-                Dim Box As Controls.TextBox = Nothing
-                Window = New Window With {
+                Dim Window As New Window With {
                 .Title = "正版登录配置",
                 .Width = 640,
                 .Height = 520,
@@ -162,7 +158,7 @@ Public Module ModMsOAuth
 
                 ' The box is prefilled with the client ID currently in use, so pressing Save
                 ' without edits writes the same value back.
-                Box = New Controls.TextBox With {.Text = ModSecret.OAuthClientId, .FontFamily = New Media.FontFamily("Consolas"), .FontSize = 13, .Padding = New Thickness(6), .Height = 30, .VerticalContentAlignment = VerticalAlignment.Center}
+                Dim Box As New Controls.TextBox With {.Text = ModSecret.OAuthClientId, .FontFamily = New Media.FontFamily("Consolas"), .FontSize = 13, .Padding = New Thickness(6), .Height = 30, .VerticalContentAlignment = VerticalAlignment.Center}
                 Stack.Children.Add(New Controls.TextBlock With {.Text = "Client ID（形如 00000000-0000-0000-0000-000000000000）", .FontSize = 12, .Margin = New Thickness(0, 4, 0, 4)})
                 Stack.Children.Add(Box)
 
@@ -221,18 +217,18 @@ Public Module ModMsOAuth
     Public Function ClientIdPath() As String
         ' LoadClientId, SaveClientId and the dialog's location label all use this one path, which
         ' keeps reads and writes pointed at the same file.
-        Return Paths.Base & "PCL\MsClientId.txt"
+        Return Paths.Base & "PCL\" & ClientIdFileName
     End Function
 
     Public Function SaveClientId(Id As String) As Boolean
         Try
-            Dim Path0 = ClientIdPath()
+            Dim IdFile = ClientIdPath()
             ' The PCL folder is created first so that WriteAllText does not fail when the folder
             ' does not exist yet.
-            Directory.CreateDirectory(Path.GetDirectoryName(Path0))
+            Directory.CreateDirectory(Path.GetDirectoryName(IdFile))
             ' Writing UTF-8 without a BOM means the file starts directly with the ID characters,
             ' with no byte-order mark ahead of them.
-            File.WriteAllText(Path0, Id.Trim(), New UTF8Encoding(False))
+            File.WriteAllText(IdFile, Id.Trim(), New UTF8Encoding(False))
             ' This runs only after the write succeeds, because an exception above jumps straight
             ' to the catch.
             ModSecret.MsOAuthResetClientId()
