@@ -334,8 +334,7 @@ Partial Public Class PageAccount
             Try
                 ' LoadBitmap decodes eagerly, so an unreadable file throws here and the tile shows
                 ' its file name instead.
-                Dim ImgControl As New Image With {.Stretch = Media.Stretch.Uniform, .Source = LoadBitmap(Path_)}
-                Item.Content = ImgControl
+                Item.Content = New Image With {.Stretch = Media.Stretch.Uniform, .Source = LoadBitmap(Path_)}
             Catch
                 Item.Content = IO.Path.GetFileName(Path_)
             End Try

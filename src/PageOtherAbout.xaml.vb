@@ -16,7 +16,7 @@ Public Class PageOtherAbout
         If IsLoaded Then Exit Sub
         IsLoaded = True
         For Each Item In PanMain.Children.OfType(Of MyListItem)()
-            Item.Info = Item.Info.Replace("%VERSION%", "正式版 3.0.0.0").Replace("%VERSIONCODE%", CStr(3000)).Replace("%BRANCH%", CStr(50))
+            Item.Info = Item.Info.Replace("%VERSION%", "正式版 3.0.0.0").Replace("%VERSIONCODE%", "3000").Replace("%BRANCH%", "50")
         Next
     End Sub
 
